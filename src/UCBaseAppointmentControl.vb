@@ -18,6 +18,10 @@ Public MustInherit Class UCBaseAppointmentControl
         SizeNormal
         SizeBig
         DayViewLarge
+        LargeForCalendar
+        UltraSmall
+        Full
+        SmallApt
     End Enum
     Public Enum ColoringSchemes
         CalendarScheme
@@ -233,6 +237,22 @@ Public MustInherit Class UCBaseAppointmentControl
             Return outputString
         End Get
     End Property
+
+    ''' <summary>
+    ''' Writes one end of a multi-day entry: with relativeDay a date of today as "HEUTE", any other
+    ''' date with DayMonthFormat (and the two-digit year outside the current year); withTime adds the
+    ''' time, as whole hours when the minutes are 0, like the same-day texts.
+    ''' </summary>
+    Private Function formattedDate(value As DateTime, relativeDay As Boolean, withTime As Boolean) As String
+        Dim dateText As String
+        If relativeDay AndAlso value.Date = Date.Today Then
+            dateText = "HEUTE"
+        Else
+            dateText = value.ToString(DayMonthFormat & If(value.Year <> Now.Year, "yy", ""))
+        End If
+        If withTime Then dateText &= value.ToString(If(value.Minute.Equals(0), " HH", " HH:mm"))
+        Return dateText
+    End Function
 
 #End Region
 

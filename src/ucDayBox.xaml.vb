@@ -121,7 +121,7 @@ Partial Public Class ucDayBox
             Try
                 ' This re-enters the same method on the UI thread, where the Else branch runs.
                 Me.Dispatcher.Invoke(New showPopupOverviewDelegate(AddressOf Me.showPopupOverview), New Object() {})
-            Catch ex As Threading.ThreadInterruptedException
+            Catch ex As System.Threading.ThreadInterruptedException
 
             End Try
         Else

@@ -1,5 +1,5 @@
 Imports TalreNia.UCTabCalendar
-Imports TalreNia.ICalendarView
+Imports ViewOptions = TalreNia.ICalendarView.ViewOptions
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input

@@ -123,7 +123,7 @@ Public Class ucMonthView
                     Exit Sub
                 End Try
 
-                Dim aptListofDay As List(Of IAppointment) = CalendarHelper.getAppointmentsInDay(appointmentList, displayStartDate.Year, displayStartDate.Month, i)
+                Dim aptListofDay As List(Of IAppointment) = CalendarManager.getAppointmentsInDay(appointmentList, displayStartDate.Year, displayStartDate.Month, i)
 
                 ucDay.DayAppointmentsStack.Children.Clear()
 

@@ -37,6 +37,52 @@ Partial Public Class ucWeekView
         End Get
     End Property
 
+    Public Sub New(displayStartDate As Date, appointments As List(Of IAppointment))
+        MyBase.New()
+        InitializeComponent()
+        Me.displayStartDate = displayStartDate
+        appointmentList = appointments
+
+        Me.loadDayAndAppointments()
+
+        ' Without refresh the current list is kept unless it is Nothing, and the week is then
+        ' redrawn from it.
+        AddHandler UCTabCalendar.AppointmentsChanged, Sub()
+                                                          Me.loadDayAndAppointments()
+                                                      End Sub
+    End Sub
+
+    ''' <summary>
+    ''' Lays one day box per weekday, from the week's Monday, into the columns of WeekGrid and fills
+    ''' each with the entries of its day.
+    ''' </summary>
+    Public Sub loadDayAndAppointments(Optional refresh As Boolean = False) Implements ICalendarView.loadDayAndAppointments
+        If displayStartDate.Year < 1900 Then Exit Sub
+
+        If IsNothing(appointmentList) Or refresh Then
+            appointmentList = UCTabCalendar.LoadAppointmentList(ICalendarView.ViewOptions.WeekView, displayStartDate, refresh)
+        End If
+        lblDate.Content = displayStartDate.ToString("dd.MM.yyyy") & " - " & displayStartDate.AddDays(6).ToString("dd.MM.yyyy")
+
+        WeekGrid.Children.Clear()
+        _appointmentsPerDayList = New Dictionary(Of ucDayBoxLarge, List(Of IAppointment))
+        For dayIndex As Integer = 0 To 6
+            Dim day As Date = displayStartDate.AddDays(dayIndex)
+            Dim dayElement As New ucDayBoxLarge(day, ICalendarView.ViewOptions.WeekView)
+            dayElement.LblDayOfWeek.Content = CalendarHelper.TranslateDay(day) & " " & day.ToString("dd.MM.")
+            ' Only the first day shows the hours.
+            If dayIndex > 0 Then dayElement.hideFirstColumn()
+            Grid.SetColumn(dayElement, dayIndex)
+            AddHandler dayElement.eventRequestForCalendar, AddressOf delegateEventRequestFromChildElement
+            AddHandler dayElement.MouseLeftButtonUp, AddressOf DayElement_Click
+            WeekGrid.Children.Add(dayElement)
+
+            Dim appointmentsOfDay As List(Of IAppointment) = CalendarManager.getAppointmentsInDay(appointmentList, day.Year, day.Month, day.Day)
+            _appointmentsPerDayList.Add(dayElement, appointmentsOfDay)
+            fillAppointmentGrid(dayElement, appointmentsOfDay)
+        Next
+    End Sub
+
     Private Sub fillAppointmentGrid(ByRef dayElement As ucDayBoxLarge, ByRef assignedAppointments As List(Of RBControl.IAppointment))
 
         ' With no appointment list the day is not redrawn and old tabs stay.
