@@ -393,6 +393,8 @@ Public MustInherit Class UCBaseAppointmentControl
     End Sub
 
     Protected Sub UCBaseClassAppointment_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' The constructor's pass came before InitializeComponent; now the reminder can start.
+        handlePropertyChanged(Nothing, Nothing)
         displayAppointment()
         If Not IsNothing(AppointmentData) Then
             ' displayAppointment takes no arguments. VB relaxed delegate conversion lets it handle

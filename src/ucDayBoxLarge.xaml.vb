@@ -137,7 +137,12 @@ Public Class ucDayBoxLarge
                 Dim intRownumber As Integer = newRow
                 newTime = getTimeFromRowNumber(intRownumber)
                 newRow = intRownumber
+                ' The entry keeps its length and is saved, which reloads the view.
+                Dim duration As TimeSpan = apt.AppointmentData.endTime - apt.AppointmentData.startTime
+                If Not DirectCast(apt.AppointmentData, DorraRel.BaseClassData).BeginNestedEdit(DirectCast(apt.AppointmentData, DorraRel.BaseClassData)) Then Exit Sub
                 apt.AppointmentData.startTime = newTime
+                apt.AppointmentData.endTime = newTime + duration
+                DirectCast(apt.AppointmentData, DorraRel.BaseClassData).Save()
             End If
         End If
     End Sub

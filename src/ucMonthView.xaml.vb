@@ -572,9 +572,9 @@ Public Class ucMonthView
 
             'coloring the current day
             If uCDayBox.RepresentedDate = Date.Today Then
-                Dim dayOfWeek As Integer = determineDayOfWeek(displayStartDate)
+                Dim dayOfWeek As Integer = determineDayOfWeek(uCDayBox.RepresentedDate)
 
-                CType(GridWeekDayHeader.Children(dayOfWeek + 1), Border).Background = GlobalBrushes.Dranolor.Green
+                CType(GridWeekDayHeader.Children(dayOfWeek), Border).Background = GlobalBrushes.Dranolor.Green
 
             End If
 
@@ -832,9 +832,10 @@ Public Class ucMonthView
                 dayBox.IsSelected = False
             Next
 
-            Dim tmpDay As ucDayBox = e.Source
+            Dim tmpDay As ucDayBox = sender
             If Not IsNothing(tmpDay) Then
                 tmpDay.IsSelected = True
+                tmpDay.Focus()
             End If
         End If
     End Sub

@@ -255,7 +255,7 @@ overToNext:
     Private Sub DayElement_Click(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Implements ICalendarView.DayElement_Click
 
         If e.ClickCount = 1 Then
-            Dim selectedDayElement As ucDayBoxLarge = e.Source
+            Dim selectedDayElement As ucDayBoxLarge = sender
 
             ' Selection is exclusive and covers only day boxes that are keys of
             ' _appointmentsPerDayList.

@@ -27,6 +27,18 @@ Class MainWindow
         If content IsNot Nothing Then content.HandleRibbonButtonEvent(sender, e)
     End Sub
 
+    ''' <summary>
+    ''' Shows the ribbon tab of the tab shown (the one with the same Tag) and hides the others.
+    ''' </summary>
+    Private Sub Tabs_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles Tabs.SelectionChanged
+        If e.OriginalSource IsNot Tabs Then Exit Sub
+        Dim tabTag = TryCast(Tabs.SelectedItem, TabItem)?.Tag
+        For Each ribbonTab In MainRibbon.Items.OfType(Of RibbonTab)()
+            ribbonTab.Visibility = If(Equals(ribbonTab.Tag, tabTag), Visibility.Visible, Visibility.Collapsed)
+            If Equals(ribbonTab.Tag, tabTag) Then MainRibbon.SelectedItem = ribbonTab
+        Next
+    End Sub
+
     Public Function getMyRibbonTabs(tabTag As String) As List(Of RibbonTab)
         Return MainRibbon.Items.OfType(Of RibbonTab)().Where(Function(tab) tabTag.Equals(tab.Tag)).ToList()
     End Function
