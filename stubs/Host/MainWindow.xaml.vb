@@ -11,6 +11,18 @@ Class MainWindow
 
     Public Sub New()
         InitializeComponent()
+        fillDashboard()
+        AddHandler ObjectCreationManager.ObjectAddedOrChanged, Sub(record) If TypeOf record Is Appointment Then fillDashboard()
+    End Sub
+
+    ''' <summary>
+    ''' One tile, with its reminder, for each of the logged-in user's appointments of today.
+    ''' </summary>
+    Private Sub fillDashboard()
+        For Each oldTile In Dashboard.Children.OfType(Of UCBaseAppointmentControl)()
+            oldTile.reminderRunning = False
+        Next
+        Dashboard.Children.Clear()
         Dim user As Users = ACLManager.getCurrentUser(TalreNiaConfig.RootNameSpace)
         For Each appointment In CalendarHelper.AppointmentDateRange(user, Date.Today, Date.Today, True, False)
             Dim tile As New UCAppointmentInDashboard(appointment, UCBaseAppointmentControl.AppointmentSize.SizeNormal, True)

@@ -394,6 +394,7 @@ Public Class Ticket
     Inherits CalendarEntry
 
     Private _customerID As Integer?
+    Private _text As String
     Private ReadOnly _assignments As New List(Of Assignment)
 
     Public Overrides ReadOnly Property translatedTableName As String
@@ -412,6 +413,13 @@ Public Class Ticket
     End Property
 
     Public Property text As String
+        Get
+            Return _text
+        End Get
+        Set(value As String)
+            SetValue(_text, value)
+        End Set
+    End Property
 
     Public ReadOnly Property isOpen As Boolean
         Get
@@ -493,8 +501,26 @@ End Class
 Public Class ObjectType
     Inherits BaseClassData
 
+    Private _name As String
+    Private _typeColorBrush As Brush
+
     Public Property name As String
+        Get
+            Return _name
+        End Get
+        Set(value As String)
+            SetValue(_name, value)
+        End Set
+    End Property
+
     Public Property typeColorBrush As Brush
+        Get
+            Return _typeColorBrush
+        End Get
+        Set(value As Brush)
+            SetValue(_typeColorBrush, value)
+        End Set
+    End Property
 
     Public Overrides Function ToString() As String
         Return name

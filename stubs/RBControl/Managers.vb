@@ -15,11 +15,46 @@ Namespace ACLs
         Inherits BaseClassData
 
         Private _ticketList As List(Of Ticket)
+        Private _usersID As Integer?
+        Private _fullName As String
+        Private _abbreviatedName As String
+        Private _clerkInitials As String
 
         Public Property usersID As Integer?
+            Get
+                Return _usersID
+            End Get
+            Set(value As Integer?)
+                SetValue(_usersID, value)
+            End Set
+        End Property
+
         Public Property fullName As String
+            Get
+                Return _fullName
+            End Get
+            Set(value As String)
+                SetValue(_fullName, value)
+            End Set
+        End Property
+
         Public Property abbreviatedName As String
+            Get
+                Return _abbreviatedName
+            End Get
+            Set(value As String)
+                SetValue(_abbreviatedName, value)
+            End Set
+        End Property
+
         Public Property clerkInitials As String
+            Get
+                Return _clerkInitials
+            End Get
+            Set(value As String)
+                SetValue(_clerkInitials, value)
+            End Set
+        End Property
 
         ''' <summary>
         ''' The user's tickets, read once from the store and then kept current by the caller.
