@@ -301,7 +301,8 @@ Namespace HelperClasses
         ''' <summary>
         ''' The stored appointments of the user (of every user when user is Nothing) that run into the
         ''' days from dateFrom to dateTo: done ones only when isDone is set, deleted ones only when
-        ''' showDeleted is, and only those of appointmentType when one is given.
+        ''' showDeleted is, and only those of appointmentType when one is given. The records are in
+        ''' memory, so every read is fresh whatever refresh says.
         ''' </summary>
         Public Shared Function AppointmentDateRange(user As Users, dateFrom As Date, dateTo As Date, isDone As Boolean, refresh As Boolean, Optional appointmentType As ObjectType = Nothing, Optional showDeleted As Boolean = False) As List(Of Appointment)
             Dim db = DBs.DataBaseManager.DataBase(Configs.TalreNiaConfig.RootNameSpace)
