@@ -24,7 +24,7 @@ End Interface
 ''' <summary>
 ''' A record of the host's database. Save stores it in the database of its RootNameSpace and
 ''' announces it through ObjectCreationManager.ObjectAddedOrChanged. Two records are equal when
-''' they are of one type and have the same ID.
+''' they are of one type and have the same ID in the same namespace.
 ''' </summary>
 Public MustInherit Class BaseClassData
     Implements INotifyPropertyChanged
@@ -167,7 +167,7 @@ Public MustInherit Class BaseClassData
     Public Overrides Function Equals(obj As Object) As Boolean
         Dim other = TryCast(obj, BaseClassData)
         If other Is Nothing OrElse Not ID.HasValue Then Return ReferenceEquals(Me, obj)
-        Return other.GetType() Is Me.GetType() AndAlso ID.Equals(other.ID)
+        Return other.GetType() Is Me.GetType() AndAlso ID.Equals(other.ID) AndAlso RootNameSpace = other.RootNameSpace
     End Function
 
     Public Overrides Function GetHashCode() As Integer
