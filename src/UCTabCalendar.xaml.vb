@@ -385,6 +385,7 @@ Partial Public Class UCTabCalendar
             ' Clear first, so the grid holds exactly one calendar view.
             mainGrid.Children.Clear()
             mainGrid.Children.Add(cont)
+            _currentContent = cont
 
         End If
 

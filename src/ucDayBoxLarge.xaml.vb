@@ -83,10 +83,12 @@ Public Class ucDayBoxLarge
         Me.ViewType = _viewtype
         Me.RepresentedDate = _displayDate
         ' Sharing the menu lets the new appointment and new ticket handlers read the clicked
-        ' label's row from PlacementTarget.
+        ' label's row from PlacementTarget. MouseDoubleClick is raised only on a Control, so each
+        ' quarter-hour label gets the double-click handler itself.
         For Each obj In appointmentGrid.Children
             If TypeOf obj Is Label Then
                 DirectCast(obj, Label).ContextMenu = BorderDayView.ContextMenu
+                AddHandler DirectCast(obj, Label).MouseDoubleClick, AddressOf handleDoubleClickNewAppointment
             End If
         Next
         ' Starts collapsed to the main hours. addAppointmentToGrid expands the view when an
@@ -130,8 +132,9 @@ Public Class ucDayBoxLarge
             Dim apt As UCAppointmentTabCalendar = e.Data.GetData("appointmentObject")
             Dim oldRow As Double = e.Data.GetData("oldRowNumber")
             Dim newRow As Double = Grid.GetRow(e.Source)
-            ' Row 0 is not a valid target, and dropping on the original row does nothing.
-            If Not IsNothing(apt) And newRow > 0 And oldRow <> newRow Then
+            ' Row 0 is not a valid target, and dropping on the original row of the same day does
+            ' nothing.
+            If Not IsNothing(apt) And newRow > 0 And (oldRow <> newRow OrElse apt.AppointmentData.startTime.Date <> _representedDate.Date) Then
                 Grid.SetRow(apt, newRow)
                 Dim newTime As Date
                 Dim intRownumber As Integer = newRow
@@ -147,8 +150,8 @@ Public Class ucDayBoxLarge
         End If
     End Sub
     Private Function getTimeFromRowNumber(ByRef rowNumber As Integer) As Date
-        Dim timeToShow As Date = _representedDate
-        ' Row 0 or below returns the represented date unchanged.
+        Dim timeToShow As Date = _representedDate.Date
+        ' Row 0 or below returns midnight of the represented day.
         If rowNumber > 0 Then
             Dim minutesToAdd As Integer
             ' Row 4 maps to midnight and each row is 15 minutes. For example, row 12 gives (12 -
@@ -201,7 +204,10 @@ Public Class ucDayBoxLarge
             Dim columnCounter As Integer = 0
             Dim firstDisplayedRow As Integer = 28
             Dim lastDisplayedRow As Integer = 87
-            Dim maxRowHeight As New GridLength(1, GridUnitType.Star)
+            ' Expanded rows get the fixed height of the XAML's quarter-hour rows, so that the hour
+            ' labels and the appointment rows stay level (star rows inside the ScrollViewer take
+            ' their content's height).
+            Dim maxRowHeight As New GridLength(15)
             Dim minRowHeight As New GridLength(0) 'Auto geht nicht wegen dynamischer Größenänderung
             Dim newheight As GridLength = If(showOnlyMain, minRowHeight, maxRowHeight)
 

@@ -571,7 +571,7 @@ Public Class ucMonthView
             Dim uCDayBox As ucDayBox = createDaybox(currentDay)
 
             'coloring the current day
-            If uCDayBox.RepresentedDate = Date.Today Then
+            If uCDayBox.RepresentedDate.Date = Date.Today Then
                 Dim dayOfWeek As Integer = determineDayOfWeek(uCDayBox.RepresentedDate)
 
                 CType(GridWeekDayHeader.Children(dayOfWeek), Border).Background = GlobalBrushes.Dranolor.Green
@@ -871,8 +871,10 @@ Public Class ucMonthView
         Select Case e.Key
             Case Key.Left
                 If selectIndex > 0 Then selectIndex = selectIndex - 1
+                e.Handled = True
             Case Key.Right
                 If selectIndex < _dayItemList.Count - 1 Then selectIndex = selectIndex + 1
+                e.Handled = True
         End Select
         ' Final Selection of new Daybox
         Dim tmp As ucDayBox = _dayItemList.Item(selectIndex)
