@@ -198,7 +198,7 @@ Public Class ucDayBoxLarge
         ScrDayOverview.ScrollToVerticalOffset(mainHoursPoint.Y)
     End Sub
 
-    Private Sub toggleOnlyMainHours(ByRef showOnlyMain As Boolean)
+    Public Sub toggleOnlyMainHours(ByRef showOnlyMain As Boolean)
         Try
             Dim counter As Integer = 0
             Dim columnCounter As Integer = 0

@@ -188,10 +188,10 @@ Partial Public Class ucDayView
                         DayElement.appointmentGrid.ColumnDefinitions.Add(col)
                     Next
 
-                    ' Border children are the background rows, and spanning them across every
-                    ' column keeps them full width.
+                    ' Border and Label children are the background rows, and spanning them across
+                    ' every column keeps them full width.
                     For Each element In DayElement.appointmentGrid.Children
-                        If element.GetType.Equals(GetType(Border)) Then
+                        If element.GetType.Equals(GetType(Border)) OrElse TypeOf element Is Label Then
                             Grid.SetColumnSpan(element, appointmentColumns.Count)
                         End If
                     Next

@@ -304,9 +304,9 @@ Public Class ucMonthView
 
                 ' Now Span init Border Columns over all columns
                 For Each child As Object In popupDay.appointmentGrid.Children
-                    ' Borders are spanned over all columns so they still cover the full width
-                    ' after the columns are added.
-                    If child.GetType.Equals(GetType(Border)) Then
+                    ' Borders and the quarter-hour labels are spanned over all columns so they
+                    ' still cover the full width after the columns are added.
+                    If child.GetType.Equals(GetType(Border)) OrElse TypeOf child Is Label Then
                         Grid.SetColumnSpan(child, listOfAppointmentLists.Count)
                     End If
                 Next

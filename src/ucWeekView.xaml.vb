@@ -81,6 +81,13 @@ Partial Public Class ucWeekView
             _appointmentsPerDayList.Add(dayElement, appointmentsOfDay)
             fillAppointmentGrid(dayElement, appointmentsOfDay)
         Next
+        ' Only the first day shows the hour labels, so once one day shows all hours (its midnight
+        ' row 4 is open), every day does, and the rows of all days stay level with the labels.
+        If _appointmentsPerDayList.Keys.Any(Function(box) box.appointmentGrid.RowDefinitions(4).Height.Value > 0) Then
+            For Each dayElement As ucDayBoxLarge In _appointmentsPerDayList.Keys
+                dayElement.toggleOnlyMainHours(False)
+            Next
+        End If
     End Sub
 
     Private Sub fillAppointmentGrid(ByRef dayElement As ucDayBoxLarge, ByRef assignedAppointments As List(Of RBControl.IAppointment))
@@ -174,8 +181,8 @@ overToNext:
                 Next
 
                 For Each element As Object In dayElement.appointmentGrid.Children
-                    ' Borders are stretched across every group column.
-                    If element.GetType.Equals(GetType(System.Windows.Controls.Border)) Then Grid.SetColumnSpan(element, appointmentGroups.Count)
+                    ' Borders and the quarter-hour labels are stretched across every group column.
+                    If element.GetType.Equals(GetType(System.Windows.Controls.Border)) OrElse TypeOf element Is Label Then Grid.SetColumnSpan(element, appointmentGroups.Count)
                 Next
 
             End If
