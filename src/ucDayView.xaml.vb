@@ -176,11 +176,10 @@ Partial Public Class ucDayView
                     End If
                 Next
 
-                ' With a single column the existing column definitions are left untouched.
+                ' Paging and refresh reuse the same day box, so the previous fill's columns are
+                ' cleared first; a single column uses the grid's one implicit column.
+                DayElement.appointmentGrid.ColumnDefinitions.Clear()
                 If appointmentColumns.Count > 1 Then
-
-
-                    DayElement.appointmentGrid.ColumnDefinitions.Clear()
 
                     For i As Integer = 0 To appointmentColumns.Count - 1
                         Dim col As New ColumnDefinition
