@@ -247,9 +247,9 @@ Partial Public Class ucDayView
                             ' For 9:00-10:30 this gives 90 / 15 = 6 rows.
                             rowSpan = (_appointment.endTime.TimeOfDay.TotalMinutes - _appointment.startTime.TimeOfDay.TotalMinutes) / 15
                         End If
-                        ' Spans of 0 and 1 both end up at 2 rows after the check below, so every
-                        ' appointment is at least two rows tall.
-                        If rowSpan = 0 Then rowSpan = 1
+                        ' Spans of 0 and below (an entry that ends on a later day) and 1 all end up at
+                        ' 2 rows after the check below, so every appointment is at least two rows tall.
+                        If rowSpan <= 0 Then rowSpan = 1
 
 
                         Apt.GridAppointment.RowDefinitions(0).Height = New GridLength(1, GridUnitType.Star)

@@ -621,28 +621,19 @@ Public Class ucMonthView
                     ' Moving forward puts the start on the 1st of the next month, keeping hour and
                     ' minute and dropping seconds.
                     startDate = New DateTime(startDate.Year, startDate.Month, 1, startDate.Hour, startDate.Minute, 0)
-                    ' Set EndDate
-                    endDate = endTime.AddMonths(1)
-                    If startTime.Day = endTime.Day Then
-                        ' We are in the same day
-                        endDate = New DateTime(endDate.Year, endDate.Month, 1, endDate.Hour, endDate.Minute, 0)
-                    Else
-                        ' We are in a different day
-                        endDate = New DateTime(endDate.Year, endDate.Month, endTime.Day - startTime.Day, endDate.Hour, endDate.Minute, 0)
-                    End If
                 ElseIf tmpButtonObj.Name = btnMonthGoPrev.Name Then
                     ' Set StartDate
                     startDate = startTime.AddMonths(-1)
                     Dim daysinmonth As Integer = DateTime.DaysInMonth(startDate.Year, startDate.Month)
-                    ' Moving back puts start and end on the last day of the previous month. The
-                    ' day count comes from the start's month and is used for the end as well.
+                    ' Moving back puts the start on the last day of the previous month, keeping hour
+                    ' and minute and dropping seconds.
                     startDate = New DateTime(startDate.Year, startDate.Month, daysinmonth, startDate.Hour, startDate.Minute, 0)
-                    ' Set EndDate
-                    endDate = endTime.AddMonths(-1)
-                    endDate = New DateTime(endDate.Year, endDate.Month, daysinmonth, endDate.Hour, endDate.Minute, 0)
                 Else
                     Exit Sub
                 End If
+                ' Set EndDate: it keeps its distance in calendar days from the start, at its own
+                ' hour and minute.
+                endDate = startDate.Date.AddDays((endTime.Date - startTime.Date).Days).AddHours(endTime.Hour).AddMinutes(endTime.Minute)
 
                 If Not IsNothing(tmpApp) AndAlso Not IsNothing(startDate) Then
                     e.Handled = True
@@ -712,10 +703,10 @@ Public Class ucMonthView
                         If MessageBoxResult.Cancel = MessageBox.Show(tmpApp.AppointmentData.translatedTableName & " ist ein mehrtägiger Termin - trotzdem verschieben?", "Termin verschieben.", MessageBoxButton.OKCancel) Then
                             Exit Sub
                         End If
-                        ' The whole-day distance between start and end is kept. Example: Monday
-                        ' 9:00 to Wednesday 17:00 is 2.33 days, rounded to 2, so the end lands two
-                        ' days after the target day at 17:00.
-                        offsetEndDate = CInt((endTime - startTime).TotalDays)
+                        ' The distance in calendar days between start and end is kept. Example:
+                        ' Monday 9:00 to Wednesday 17:00 is 2 days, so the end lands two days after
+                        ' the target day at 17:00.
+                        offsetEndDate = (endTime.Date - startTime.Date).Days
                     End If
                     ' ----------------------------------------------------------
 
