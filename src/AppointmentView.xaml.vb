@@ -139,8 +139,8 @@ Public Class AppointmentView
                 _text &= user.AbbreviatedName & "; "
             End If
         Next
-        ' Strips the trailing "; ", for example "AB; CD; " becomes "AB; CD".
-        If _text.Length > 3 Then
+        ' Strips the trailing "; ", for example "AB; CD; " becomes "AB; CD" and "A; " becomes "A".
+        If _text.Length > 1 Then
             _text = _text.Remove(_text.Length - 2, 2)
         End If
         _assignedToText = _text

@@ -200,7 +200,8 @@ Public Class Calendar
         End If
         If userID <> -1 Then
             _user = ACLs.ACLManager.getUserObject(CalendarManager.RootNameSpace, userID)
-            _user = ACLs.ACLManager.getCurrentUser(CalendarManager.RootNameSpace)
+            ' The current user stands in only for an ID that names no user.
+            If IsNothing(_user) Then _user = ACLs.ACLManager.getCurrentUser(CalendarManager.RootNameSpace)
         End If
         Dim currView As ViewInterface
         Select Case _viewOption
@@ -307,7 +308,7 @@ Public Class Calendar
                     calUI.appointmentList = selectedUser.appointmentList.FindAll(Function(ByVal apt As Appointment)
                                                                                      If apt.startTime.HasValue Then
 
-                                                                                         Return (apt.startTime.Value.DayOfYear = refDate.DayOfYear Or apt.endTime.Value.DayOfYear = refDate.DayOfYear)
+                                                                                         Return (apt.startTime.Value.Date = refDate.Date Or apt.endTime.Value.Date = refDate.Date)
 
                                                                                      End If
                                                                                      Return False
@@ -317,9 +318,10 @@ Public Class Calendar
                                                                                      If apt.startTime.HasValue Then
 
                                                                                          ' The window spans refDate through refDate plus 7
-                                                                                         ' days, both ends included. For example, day 100
-                                                                                         ' covers days 100 to 107, i.e. eight days.
-                                                                                         Return ((apt.startTime.Value.DayOfYear >= refDate.DayOfYear And apt.startTime.Value.DayOfYear <= refDate.AddDays(7).DayOfYear) Or ((apt.endTime.Value.DayOfYear >= refDate.DayOfYear) AndAlso (apt.endTime.Value.DayOfYear <= refDate.AddDays(7).DayOfYear)))
+                                                                                         ' days, both ends included, across a year end too.
+                                                                                         ' For example, 28.12. covers 28.12. to 04.01., i.e.
+                                                                                         ' eight days.
+                                                                                         Return ((apt.startTime.Value.Date >= refDate.Date And apt.startTime.Value.Date <= refDate.AddDays(7).Date) Or ((apt.endTime.Value.Date >= refDate.Date) AndAlso (apt.endTime.Value.Date <= refDate.AddDays(7).Date)))
 
                                                                                      End If
                                                                                      Return False

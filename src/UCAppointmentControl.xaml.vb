@@ -19,14 +19,31 @@ Public Class UCAppointmentControl
     Public AppointmentData As IAppointment
     Public apptType As AppointmentSize
     Public apptInfo As String
+    ' displayAppointment takes no arguments; kept, so that it can be removed again.
+    Private ReadOnly redrawOnPropertyChanged As ComponentModel.PropertyChangedEventHandler = Sub() displayAppointment()
     ''' <summary>
-    ''' Renders once, then re-renders on every PropertyChanged of the appointment.
+    ''' Renders once, then re-renders on every PropertyChanged of the appointment while it is shown.
     ''' </summary>
     Public Sub New(ByRef _appointment As Appointment, _apptSize As AppointmentSize)
         InitializeComponent()
         Me.AppointmentData = _appointment
+        Me.apptType = _apptSize
         Call displayAppointment()
-        AddHandler AppointmentData.PropertyChanged, AddressOf displayAppointment
+        AddHandler AppointmentData.PropertyChanged, redrawOnPropertyChanged
+    End Sub
+
+    ''' <summary>
+    ''' A control off the screen stops following its appointment, so the appointment no longer
+    ''' keeps a control that a view has dropped; Loaded takes it up again and redraws.
+    ''' </summary>
+    Private Sub UCAppointmentControl_Unloaded() Handles Me.Unloaded
+        RemoveHandler AppointmentData.PropertyChanged, redrawOnPropertyChanged
+    End Sub
+
+    Private Sub UCAppointmentControl_Loaded() Handles Me.Loaded
+        RemoveHandler AppointmentData.PropertyChanged, redrawOnPropertyChanged
+        AddHandler AppointmentData.PropertyChanged, redrawOnPropertyChanged
+        displayAppointment()
     End Sub
 
     Private Sub displayAppointment()
@@ -55,7 +72,7 @@ Public Class UCAppointmentControl
 
 
         If startDate.ToString("dd.MM.yyyy") = endDate.ToString("dd.MM.yyyy") Then
-            ToolTip = startDate.ToString("dd.MM.yyyy HH:mm") & "-" & endDate
+            ToolTip = startDate.ToString("dd.MM.yyyy HH:mm") & "-" & endDate.ToString("HH:mm")
         Else
 
             ToolTip = startDate.ToString("dd.MM.yyyy HH:mm") & "-" & endDate.ToString("dd.MM.yyyy HH:mm")

@@ -179,7 +179,7 @@ Public MustInherit Class UCBaseAppointmentControl
             End If
 
             'Wenn auf selben Tag
-            If beginDate.DayOfYear = endDate.DayOfYear Then
+            If beginDate.Date = endDate.Date Then
 
                 'TRIVIAL CASE: SELBER TAG
                 If AppointmentData.isToday Then
@@ -215,7 +215,7 @@ Public MustInherit Class UCBaseAppointmentControl
                 ' Only non-calendar schemes show a multi-day entry that starts today as a time
                 ' range. The calendar shows an empty time for any multi-day entry.
                 If coloringScheme <> ColoringSchemes.CalendarScheme AndAlso AppointmentData.isToday Then
-                    If beginDate.DayOfYear = Date.Today.DayOfYear Then
+                    If beginDate.Date = Date.Today Then
                         'Wenn ganze Stunden 01-02 ODER 01:00-02:00
                         If beginDate.Minute.Equals(0) And endDate.Minute.Equals(0) Then
                             outputString = beginDate.ToString("HH") & "-" & formattedDate(endDate, hasDateBegin, True)
@@ -397,14 +397,32 @@ Public MustInherit Class UCBaseAppointmentControl
         handlePropertyChanged(Nothing, Nothing)
         displayAppointment()
         If Not IsNothing(AppointmentData) Then
-            ' displayAppointment takes no arguments. VB relaxed delegate conversion lets it handle
-            ' PropertyChanged, so every property change redraws the tile.
-            AddHandler DirectCast(AppointmentData, ComponentModel.INotifyPropertyChanged).PropertyChanged, AddressOf displayAppointment
+            ' Every property change redraws the tile. The record handlers are taken up again here
+            ' after Unloaded has released them; the constructor's one is removed first, so that
+            ' it is added once.
+            RemoveHandler DirectCast(AppointmentData, ComponentModel.INotifyPropertyChanged).PropertyChanged, AddressOf handlePropertyChanged
+            AddHandler DirectCast(AppointmentData, ComponentModel.INotifyPropertyChanged).PropertyChanged, AddressOf handlePropertyChanged
+            AddHandler DirectCast(AppointmentData, ComponentModel.INotifyPropertyChanged).PropertyChanged, redrawOnPropertyChanged
         End If
 
         AddHandler GridUCWidget.DragEnter, AddressOf GridWidget_DragEnter
 
     End Sub
+
+    ''' <summary>
+    ''' A tile off the screen stops following its record, so the record no longer keeps a tile
+    ''' that a view has dropped; Loaded takes the handlers up again and redraws.
+    ''' </summary>
+    Protected Sub UCBaseClassAppointment_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If Not IsNothing(AppointmentData) Then
+            RemoveHandler DirectCast(AppointmentData, ComponentModel.INotifyPropertyChanged).PropertyChanged, AddressOf handlePropertyChanged
+            RemoveHandler DirectCast(AppointmentData, ComponentModel.INotifyPropertyChanged).PropertyChanged, redrawOnPropertyChanged
+        End If
+        RemoveHandler GridUCWidget.DragEnter, AddressOf GridWidget_DragEnter
+    End Sub
+
+    ' displayAppointment takes no arguments; kept, so that it can be removed again.
+    Private ReadOnly redrawOnPropertyChanged As ComponentModel.PropertyChangedEventHandler = Sub() displayAppointment()
 
     Protected Sub GridWidget_DragEnter(sender As Object, e As DragEventArgs)
         ' Accepts every drop effect so that drags over the tile are not refused.
@@ -449,6 +467,8 @@ Public MustInherit Class UCBaseAppointmentControl
 
         'Schaffe gute Default Border-Background und Vordergrund
         BorderApptColoring.Background = GlobalBrushes.Dranolor.OffWhite
+        ' The calendar tile's subject colour from its XAML, so a red from an earlier pass goes.
+        If coloringScheme = ColoringSchemes.CalendarScheme Then TextDisplaySubject.Foreground = GlobalBrushes.Dranolor.DarkestGray
         VerticalAlignment = Windows.VerticalAlignment.Stretch
 
         'Wenn DONE und ...AND Normale Anzeige... = NOD o. GEPLANT (Termin ohne Check erledigt
@@ -522,8 +542,8 @@ Public MustInherit Class UCBaseAppointmentControl
             ' The subject is only built while the text is empty or still holds the "[Subject]"
             ' placeholder. Repeated calls from displayAppointment therefore do not stack the
             ' prefixes again.
-            If Not IsNothing(TextDisplaySubject) AndAlso String.IsNullOrEmpty(TextDisplaySubject.Text) _
-                        Or TextDisplaySubject.Text = "[Subject]" Or TextDisplaySubject.Text.Contains("Subject]") Then
+            If Not IsNothing(TextDisplaySubject) AndAlso (String.IsNullOrEmpty(TextDisplaySubject.Text) _
+                        OrElse TextDisplaySubject.Text = "[Subject]" OrElse TextDisplaySubject.Text.Contains("Subject]")) Then
                 ' For example, a ticket with subject "Printer" and customerID 42 gives "Ticket:
                 ' Printer (Kunde 42)". With assigned initials AB and CD it becomes "AB,CD: Ticket:
                 ' Printer (Kunde 42)".

@@ -149,6 +149,8 @@ Public Class UCTabAppointment
                 Me.baseObject = value
                 If value.ID.HasValue Then
                     Me.isNewAppointment = False
+                Else
+                    Me.isNewAppointment = True
                 End If
                 ' The assignment boxes have to be rebuilt because their checked state depends on
                 ' the new appointment's relations.
@@ -190,6 +192,7 @@ Public Class UCTabAppointment
             If Not Me.Dispatcher.CheckAccess Then
                 'Timer, other Threads, etc
                 Me.Dispatcher.Invoke(AddressOf adaptRibbonMenu, DispatcherPriority.Loaded)
+                Exit Sub
             End If
         Catch ex As Exception
         End Try
@@ -361,9 +364,9 @@ Public Class UCTabAppointment
                 End If
             End If
         Next
-        ' Removes the trailing "; " separator, so "AB; CD; " becomes "AB; CD". Strings of three
-        ' characters or fewer are left unchanged.
-        If assignmentName.Length > 3 Then assignmentName = assignmentName.Remove(assignmentName.Length - 2, 2)
+        ' Removes the trailing "; " separator, so "AB; CD; " becomes "AB; CD" and "A; " becomes "A".
+        ' An empty text is left unchanged.
+        If assignmentName.Length > 1 Then assignmentName = assignmentName.Remove(assignmentName.Length - 2, 2)
         cboUsers.Text = assignmentName
 
     End Sub
@@ -384,10 +387,13 @@ Public Class UCTabAppointment
     Private Sub dpStart_DateChanged(sender As Object, e As RoutedEventArgs) Handles dpStart.DateChanged
         ' This only runs when both dates are set, the start year is after 1970 and the end lies
         ' before the start. The end is moved forward once, by the largest unit in which start
-        ' exceeds end. Start 10:30 with end 10:15 on the same day gives an end of 11:15. Setting
-        ' dpEnd raises dpEnd_DateChanged, which repeats the check from the other side.
+        ' exceeds end, from the year down. Start 10:30 with end 10:15 on the same day gives an end
+        ' of 11:15. Setting dpEnd raises dpEnd_DateChanged, which repeats the check from the other
+        ' side.
         If Me.dpStart.SelectedDate.HasValue AndAlso Me.dpStart.SelectedDate.Value.Year > 1970 AndAlso Me.dpEnd.SelectedDate.HasValue AndAlso Me.dpEnd.SelectedDate.Value < Me.dpStart.SelectedDate.Value Then
-            If Me.dpStart.SelectedDate.Value.Month > Me.dpEnd.SelectedDate.Value.Month Then
+            If Me.dpStart.SelectedDate.Value.Year > Me.dpEnd.SelectedDate.Value.Year Then
+                Me.dpEnd.SelectedDate = Me.dpEnd.SelectedDate.Value.AddYears(1)
+            ElseIf Me.dpStart.SelectedDate.Value.Month > Me.dpEnd.SelectedDate.Value.Month Then
                 Me.dpEnd.SelectedDate = Me.dpEnd.SelectedDate.Value.AddMonths(1)
             ElseIf Me.dpStart.SelectedDate.Value.Day > Me.dpEnd.SelectedDate.Value.Day Then
                 Me.dpEnd.SelectedDate = Me.dpEnd.SelectedDate.Value.AddDays(1)
@@ -403,7 +409,9 @@ Public Class UCTabAppointment
         ' This mirrors dpStart_DateChanged: the start is set to the end minus one unit. End 09:00
         ' with start 09:45 gives a start of 08:00.
         If Me.dpEnd.SelectedDate.HasValue AndAlso Me.dpEnd.SelectedDate.Value.Year > 1970 AndAlso Me.dpStart.SelectedDate.HasValue AndAlso Me.dpEnd.SelectedDate.Value < Me.dpStart.SelectedDate.Value Then
-            If Me.dpStart.SelectedDate.Value.Month > Me.dpEnd.SelectedDate.Value.Month Then
+            If Me.dpStart.SelectedDate.Value.Year > Me.dpEnd.SelectedDate.Value.Year Then
+                Me.dpStart.SelectedDate = Me.dpEnd.SelectedDate.Value.AddYears(-1)
+            ElseIf Me.dpStart.SelectedDate.Value.Month > Me.dpEnd.SelectedDate.Value.Month Then
                 Me.dpStart.SelectedDate = Me.dpEnd.SelectedDate.Value.AddMonths(-1)
             ElseIf Me.dpStart.SelectedDate.Value.Day > Me.dpEnd.SelectedDate.Value.Day Then
                 Me.dpStart.SelectedDate = Me.dpEnd.SelectedDate.Value.AddDays(-1)

@@ -703,11 +703,11 @@ Partial Public Class UCTabCalendar
             If _filterType <> FilterForType.Appointment Then
                 ' With no user selected, tickets for all users are loaded from the filter. It
                 ' matches tickets with no due date (year 1900 or earlier) whose document date is
-                ' after dateFrom, or tickets due strictly between dateFrom and dateto. Dates are
-                ' written as dd.MM.yyyy.
+                ' after dateFrom, or tickets due on any day from dateFrom to dateto, both days
+                ' included. Dates are written as dd.MM.yyyy.
                 Dim ticketList As List(Of IAppointment) = ObjectCreationManager.getListByFilter("( YEAR(dueTo) <= 1900 AND documentdate > '" & dateFrom.ToString("dd.MM.yyyy") &
-                                                                                           "') OR (dueTo > '" & dateFrom.ToString("dd.MM.yyyy") & "' AND dueTo < '" &
-                                                                                           dateto.ToString("dd.MM.yyyy") & "' )", GetType(Ticket), Configs.TroubleTicketConfig.RootNameSpace).Cast(Of IAppointment).ToList
+                                                                                           "') OR (dueTo >= '" & dateFrom.ToString("dd.MM.yyyy") & "' AND dueTo < '" &
+                                                                                           dateto.AddDays(1).ToString("dd.MM.yyyy") & "' )", GetType(Ticket), Configs.TroubleTicketConfig.RootNameSpace).Cast(Of IAppointment).ToList
                 appts.AddRange(ticketList)
             End If
         End If

@@ -36,7 +36,7 @@ Partial Public Class UCAppointmentTabCalendar
             Return BorderElement
         End Get
         Set(value As Border)
-            BorderElement = BorderApptColoring
+            BorderElement = value
         End Set
     End Property
 

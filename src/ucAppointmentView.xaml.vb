@@ -141,11 +141,10 @@ Public Class ucAppointmentView
     Protected Sub chkIsAllDayEvent_Checked(sender As Object, e As RoutedEventArgs) Handles chkIsAllDayEvent.Checked, chkIsAllDayEvent.Unchecked
         If chkIsAllDayEvent.IsChecked Then
             Dim startDate As DateTime = appointment.startTime.Value
-            ' Truncates the start to midnight by formatting the date alone and parsing it back,
-            ' and sets the end to midnight of the next day; 14:30 on one day gives 00:00 that day
-            ' to 00:00 the day after.
-            DateTime.TryParse(startDate.ToString("dd.MM.yyyy"), appointment.startTime)
-            DateTime.TryParse(startDate.AddDays(1).ToString("dd.MM.yyyy"), appointment.endTime)
+            ' Truncates the start to midnight and sets the end to midnight of the next day; 14:30
+            ' on one day gives 00:00 that day to 00:00 the day after.
+            appointment.startTime = startDate.Date
+            appointment.endTime = startDate.Date.AddDays(1)
         End If
     End Sub
 
@@ -294,8 +293,8 @@ Public Class ucAppointmentView
             End If
         Next
 
-        ' Drops the trailing "; ", e.g. "AB; CD; " becomes "AB; CD".
-        If txt.Length > 3 Then
+        ' Drops the trailing "; ", e.g. "AB; CD; " becomes "AB; CD" and "A; " becomes "A".
+        If txt.Length > 1 Then
             'Den letzten Strichpunkt und das folgende Leerzeichen entfernen
             txt = txt.Remove(txt.Length - 2, 2)
         End If

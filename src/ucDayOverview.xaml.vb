@@ -147,7 +147,8 @@ Partial Public Class ucDayOverview
 
             appointmentObject = e.Data.GetData("appointmentObject")
             oldRowNumber = e.Data.GetData("oldRowNumber")
-            newRowNumber = Grid.GetRow(CType(e.Source, DayBoxAppointmentControl))
+            ' The source is whatever element of the grid was hit, such as an empty time slot.
+            newRowNumber = Grid.GetRow(e.Source)
 
 
             ' Row 0 and drops onto the same row change nothing.
@@ -157,10 +158,13 @@ Partial Public Class ucDayOverview
 
                 ' Row 4 is 00:00, so row 41 gives (41 - 4) * 15 = 555 minutes, which is 09:15.
                 minutsNew = (newRowNumber - 4) * 15
-                ' Keeps the appointment's date and replaces only its time of day.
+                ' Keeps the appointment's date and replaces only its time of day; the end keeps
+                ' its distance from the start.
                 dateTimeNew = DirectCast(appointmentObject.myApt.startTime, DateTime).Date
                 dateTimeNew = dateTimeNew.AddMinutes(minutsNew)
+                Dim duration As TimeSpan = DirectCast(appointmentObject.myApt.endTime, DateTime) - DirectCast(appointmentObject.myApt.startTime, DateTime)
                 appointmentObject.myApt.startTime = dateTimeNew
+                appointmentObject.myApt.endTime = dateTimeNew + duration
 
 
             End If

@@ -36,6 +36,11 @@ Partial Public Class ucDayView
 
     Dim DayElement As ucDayBoxLarge
 
+    ' Kept, so that the handler added while the view is shown can be removed again.
+    Private ReadOnly redrawOnAppointmentsChanged As UCTabCalendar.AppointmentsChangedEventHandler = Sub()
+                                                                                                      Me.loadDayAndAppointments()
+                                                                                                  End Sub
+
     Public ReadOnly Property viewOption As ICalendarView.ViewOptions Implements ICalendarView.viewOption
         Get
             Return ICalendarView.ViewOptions.DayView
@@ -51,10 +56,10 @@ Partial Public Class ucDayView
         Me.BuildCalendarUI()
 
         ' Without refresh the current list is kept unless it is Nothing, and the grid is then
-        ' redrawn from it.
-        AddHandler UCTabCalendar.AppointmentsChanged, Sub()
-                                                          Me.loadDayAndAppointments()
-                                                      End Sub
+        ' redrawn from it. The view follows the event only while it is shown, so a view that the
+        ' calendar has replaced is released.
+        AddHandler Loaded, Sub() AddHandler UCTabCalendar.AppointmentsChanged, redrawOnAppointmentsChanged
+        AddHandler Unloaded, Sub() RemoveHandler UCTabCalendar.AppointmentsChanged, redrawOnAppointmentsChanged
     End Sub
 
     Private Sub BuildCalendarUI()
@@ -125,9 +130,9 @@ Partial Public Class ucDayView
                     Dim addNewColumn As Boolean = False
                     Dim addedAppointment As Boolean = False
 
-                    ' Appointments sent to the strip never enter a column, so they take no space
-                    ' in the time grid.
-                    If _appointment.isAllDayEvent Or _appointment.endTime > appointmentList(appointmentList.Count - 1).endTime Then
+                    ' All-day appointments and those running past the end of the shown day go to the
+                    ' strip. They never enter a column, so they take no space in the time grid.
+                    If _appointment.isAllDayEvent Or _appointment.endTime > displayStartDate.Date.AddDays(1) Then
                         HiddenAppointments.Add(_appointment)
 
 

@@ -196,7 +196,7 @@ Public Class ucMonthView
 
         Try
 
-            popupDay.LblDayOfWeek.Content = CalendarHelper.TranslateDay(displayStartDate)
+            popupDay.LblDayOfWeek.Content = CalendarHelper.TranslateDay(popupDay.RepresentedDate)
 
             If IsNothing(popupAptList) Then Exit Sub
 
@@ -243,9 +243,9 @@ Public Class ucMonthView
                 Dim suitableColFoundIndex As Boolean = False
 
                 ' #2082 AllDayEvents robust für einspaltige Darstellung
-                ' Sorgt dafür, dass Allday Events oder es sich tatsächlich um den
-                ' letzten Event eines Tickets handelt separat dargestellt (und aus der Column verschoben) werden)
-                If apt.isAllDayEvent = True Or apt.endTime > popupAptList.Item(popupAptList.Count - 1).endTime Then
+                ' All-day entries and those running past the end of the day are shown apart, in the
+                ' strip, and kept out of the columns.
+                If apt.isAllDayEvent = True Or apt.endTime > popupDay.RepresentedDate.Date.AddDays(1) Then
                     listOfAllDayEvents.Add(apt)
                     Dim tmpApp = New UCAppointmentTabCalendar(apt, UCBaseAppointmentControl.AppointmentSize.UltraSmall, _displayUsernames, False, UCBaseAppointmentControl.ColoringSchemes.CalendarScheme)
                     AddHandler tmpApp.eventRequestForCalendar, AddressOf delegateEventRequestFromChildElement
@@ -475,13 +475,19 @@ Public Class ucMonthView
 
     End Sub
 
-    Private Sub init()
-        AddHandler UCTabCalendar.AppointmentsChanged, Sub()
+    ' Kept, so that the handler added while the view is shown can be removed again.
+    Private ReadOnly redrawOnAppointmentsChanged As UCTabCalendar.AppointmentsChangedEventHandler = Sub()
                                                           ' Called without refresh, so the cached
                                                           ' appointmentList is redrawn and is only reloaded if
                                                           ' it is Nothing.
                                                           loadDayAndAppointments()
                                                       End Sub
+
+    Private Sub init()
+        ' The view follows the event only while it is shown, so a view that the calendar has
+        ' replaced is released.
+        AddHandler Loaded, Sub() AddHandler UCTabCalendar.AppointmentsChanged, redrawOnAppointmentsChanged
+        AddHandler Unloaded, Sub() RemoveHandler UCTabCalendar.AppointmentsChanged, redrawOnAppointmentsChanged
     End Sub
 
     'DrawTab wird aufgerufen wenn das User Controle geladen wird
@@ -688,8 +694,8 @@ Public Class ucMonthView
                 e.Handled = True
                 Dim startTime As DateTime = tmpApp.AppointmentData.startTime
                 Dim endTime As DateTime = tmpApp.AppointmentData.endTime
-                ' Dropping on the same day number changes nothing. The new month comes from the
-                ' target box, while the year stays that of the original start and end.
+                ' Dropping on the same day number changes nothing. The new year and month come
+                ' from the target box.
                 If Not IsNothing(tmpApp) AndAlso tmpDay > 0 And (Not startTime.Day = tmpDay) Then
 
                     ' Calculate difference of appointment source/destination
@@ -699,7 +705,7 @@ Public Class ucMonthView
                     ' Therefore we calculate the difference of start day and enddate
                     ' after the appointment was shifted (and keep the original timestamps!)
                     Dim offsetEndDate As Integer = 0
-                    If startTime.DayOfYear <> endTime.DayOfYear Then
+                    If startTime.Date <> endTime.Date Then
                         If MessageBoxResult.Cancel = MessageBox.Show(tmpApp.AppointmentData.translatedTableName & " ist ein mehrtägiger Termin - trotzdem verschieben?", "Termin verschieben.", MessageBoxButton.OKCancel) Then
                             Exit Sub
                         End If
@@ -710,9 +716,9 @@ Public Class ucMonthView
                     End If
                     ' ----------------------------------------------------------
 
-                    Dim startDate As DateTime = New DateTime(startTime.Year, tmpControl.RepresentedDate.Month, tmpDay, startTime.Hour, startTime.Minute, 0)
+                    Dim startDate As DateTime = New DateTime(tmpControl.RepresentedDate.Year, tmpControl.RepresentedDate.Month, tmpDay, startTime.Hour, startTime.Minute, 0)
                     ' Hours and minutes are kept and seconds are dropped.
-                    Dim endDate As DateTime = New DateTime(endTime.Year, tmpControl.RepresentedDate.Month, tmpDay, endTime.Hour, endTime.Minute, 0)
+                    Dim endDate As DateTime = New DateTime(tmpControl.RepresentedDate.Year, tmpControl.RepresentedDate.Month, tmpDay, endTime.Hour, endTime.Minute, 0)
                     'Ggf. Verschobenes Enddate muss berücksichtigt werden
                     endDate = endDate.AddDays(offsetEndDate)
 

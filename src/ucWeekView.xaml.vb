@@ -31,6 +31,11 @@ Partial Public Class ucWeekView
     End Property
 
     Private _appointmentsPerDayList As Dictionary(Of ucDayBoxLarge, List(Of IAppointment))
+
+    ' Kept, so that the handler added while the view is shown can be removed again.
+    Private ReadOnly redrawOnAppointmentsChanged As UCTabCalendar.AppointmentsChangedEventHandler = Sub()
+                                                                                                      Me.loadDayAndAppointments()
+                                                                                                  End Sub
     Public ReadOnly Property viewOption As ICalendarView.ViewOptions Implements ICalendarView.viewOption
         Get
             Return ICalendarView.ViewOptions.WeekView
@@ -46,10 +51,10 @@ Partial Public Class ucWeekView
         Me.loadDayAndAppointments()
 
         ' Without refresh the current list is kept unless it is Nothing, and the week is then
-        ' redrawn from it.
-        AddHandler UCTabCalendar.AppointmentsChanged, Sub()
-                                                          Me.loadDayAndAppointments()
-                                                      End Sub
+        ' redrawn from it. The view follows the event only while it is shown, so a view that the
+        ' calendar has replaced is released.
+        AddHandler Loaded, Sub() AddHandler UCTabCalendar.AppointmentsChanged, redrawOnAppointmentsChanged
+        AddHandler Unloaded, Sub() RemoveHandler UCTabCalendar.AppointmentsChanged, redrawOnAppointmentsChanged
     End Sub
 
     ''' <summary>
@@ -128,9 +133,9 @@ Partial Public Class ucWeekView
                 Dim overTOImmediatelyGroupAdd As Boolean = False
                 Dim skipCheck As Boolean = False
 
-                ' Entries flagged all-day, and any ending after the end of the last sorted
-                ' appointment, go to the all-day strip and never join a group.
-                If appointment.isAllDayEvent = True Or Date.Compare(appointment.endTime, assignedAppointments(assignedAppointments.Count - 1).endTime) > 0 Then
+                ' Entries flagged all-day, and any ending after the end of this day, go to the
+                ' all-day strip and never join a group.
+                If appointment.isAllDayEvent = True Or Date.Compare(appointment.endTime, dayElement.RepresentedDate.Date.AddDays(1)) > 0 Then
                     removeAppoinmentFromAdd.Add(appointment)
                     Dim appointmentTab As New UCAppointmentTabCalendar(appointment, UCBaseAppointmentControl.AppointmentSize.Full, True, False, UCBaseAppointmentControl.ColoringSchemes.CalendarScheme)
 
