@@ -8,7 +8,6 @@ Imports RBControl.Configs
 Imports RBControl.Converters
 Imports RBControl.FilterManager
 Imports RBControl.SqlData
-Imports TalreNia.UserControlWindow
 Imports RBControl.UICommand
 Imports System.Windows.Threading
 

@@ -192,7 +192,7 @@ Public Class ucDayBoxLarge
     ''' Scrolls to the main-hours marker. If appointments were added before this runs, it replaces
     ''' the scroll made by toggleOnlyMainHours.
     ''' </summary>
-    Private Sub ucDayOverview_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub ucDayBoxLarge_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim firstParent As UIElement = VisualTreeHelper.GetParent(ScrollPointMainHours)
         Dim mainHoursPoint As Point = ScrollPointMainHours.TranslatePoint(New Point(0, 0), firstParent)
         ScrDayOverview.ScrollToVerticalOffset(mainHoursPoint.Y)

@@ -284,7 +284,7 @@ Partial Public Class ucDayView
 
     End Sub
 
-    Private Sub WeekGoNext_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub DayGoNext_Click(sender As Object, e As RoutedEventArgs)
         ' Refresh is True so that appointments are reloaded for the new date rather than reused
         ' from the previous day.
         _DisplayStartDate = _DisplayStartDate.AddDays(1)
@@ -292,7 +292,7 @@ Partial Public Class ucDayView
         Me.loadDayAndAppointments(True)
     End Sub
 
-    Private Sub WeekGoPrev_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub DayGoPrev_Click(sender As Object, e As RoutedEventArgs)
         _DisplayStartDate = _DisplayStartDate.AddDays(-1)
         DayElement.RepresentedDate = _DisplayStartDate
         Me.loadDayAndAppointments(True)
