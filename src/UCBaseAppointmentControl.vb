@@ -473,9 +473,7 @@ Public MustInherit Class UCBaseAppointmentControl
 
         'Wenn DONE und ...AND Normale Anzeige... = NOD o. GEPLANT (Termin ohne Check erledigt
         If coloringScheme = ColoringSchemes.CalendarScheme AndAlso AppointmentData.isDone Then
-            If AppointmentData.isDone Then
-                BorderApptColoring.BorderBrush = GlobalBrushes.Dranolor.DataState.LightGray
-            End If
+            BorderApptColoring.BorderBrush = GlobalBrushes.Dranolor.DataState.LightGray
             Exit Sub
         End If
 

@@ -84,7 +84,7 @@ Partial Public Class UCTabCalendar
             If Not IsNothing(_rbchkSelectUser) Then
                 ' A Nothing IsChecked makes this comparison Nothing, which If treats as False, so
                 ' an indeterminate checkbox does not clear the user.
-                If _rbchkSelectUser.IsChecked = Not (True) Then
+                If _rbchkSelectUser.IsChecked = False Then
                     _user = Nothing
                     Return _user
                 End If
@@ -395,9 +395,6 @@ Partial Public Class UCTabCalendar
             InitializeCalendar()
         End If
 
-        If mainGrid.Children.Count > 0 Then
-            Dim n = mainGrid.Children.Item(0)
-        End If
         Return cont
 
 
@@ -713,8 +710,7 @@ Partial Public Class UCTabCalendar
         End If
         ' Removes entries that are equal by their Equals, in case both sources return the same
         ' object.
-        Dim result = appts.Distinct.ToList
-        Return result
+        Return appts.Distinct.ToList
 
     End Function
 

@@ -131,15 +131,12 @@ Public Class ucDayBoxLarge
         If e.Data.GetDataPresent("appointmentObject") And e.Data.GetDataPresent("oldRowNumber") Then
             Dim apt As UCAppointmentTabCalendar = e.Data.GetData("appointmentObject")
             Dim oldRow As Double = e.Data.GetData("oldRowNumber")
-            Dim newRow As Double = Grid.GetRow(e.Source)
+            Dim newRow As Integer = Grid.GetRow(e.Source)
             ' Row 0 is not a valid target, and dropping on the original row of the same day does
             ' nothing.
             If Not IsNothing(apt) And newRow > 0 And (oldRow <> newRow OrElse apt.AppointmentData.startTime.Date <> _representedDate.Date) Then
                 Grid.SetRow(apt, newRow)
-                Dim newTime As Date
-                Dim intRownumber As Integer = newRow
-                newTime = getTimeFromRowNumber(intRownumber)
-                newRow = intRownumber
+                Dim newTime As Date = getTimeFromRowNumber(newRow)
                 ' The entry keeps its length and is saved, which reloads the view.
                 Dim duration As TimeSpan = apt.AppointmentData.endTime - apt.AppointmentData.startTime
                 If Not DirectCast(apt.AppointmentData, DorraRel.BaseClassData).BeginNestedEdit(DirectCast(apt.AppointmentData, DorraRel.BaseClassData)) Then Exit Sub
@@ -252,11 +249,8 @@ Public Class ucDayBoxLarge
         ' for each styled ancestor on the route.
         e.Handled = True
         ' A source outside any grid row yields 0, which maps to midnight.
-        Dim rowNumber As Double = Grid.GetRow(e.Source)
-        Dim clickedTime As Date
-        Dim intRowNumber As Integer = rowNumber
-        clickedTime = getTimeFromRowNumber(intRowNumber)
-        rowNumber = intRowNumber
+        Dim rowNumber As Integer = Grid.GetRow(e.Source)
+        Dim clickedTime As Date = getTimeFromRowNumber(rowNumber)
         RaiseEvent eventRequestForCalendar(RequestType.CreateAppointment, clickedTime, Nothing)
     End Sub
 
@@ -272,7 +266,7 @@ Public Class ucDayBoxLarge
         RaiseEvent eventRequestForCalendar(RequestType.SwitchToMonthView, _representedDate, Nothing)
     End Sub
     Private Sub ContextMenuNewApptClick(sender As Object, e As RoutedEventArgs)
-        Dim rowNumber As Double = 0
+        Dim rowNumber As Integer = 0
         Try
             Dim tempParent As ContextMenu = CType(CType(sender, MenuItem).Parent, ContextMenu)
             ' rowNumber stays 0, so the time is midnight, when the menu was opened on anything
@@ -284,16 +278,13 @@ Public Class ucDayBoxLarge
         Catch ex As Exception
 
         End Try
-        Dim clickedTime As Date
-        Dim intRowNumber As Integer = rowNumber
-        clickedTime = getTimeFromRowNumber(intRowNumber)
-        rowNumber = intRowNumber
+        Dim clickedTime As Date = getTimeFromRowNumber(rowNumber)
         RaiseEvent eventRequestForCalendar(RequestType.CreateAppointment, clickedTime, Nothing)
 
     End Sub
 
     Private Sub ContextMenuNewTicketClick(sender As Object, e As RoutedEventArgs)
-        Dim rowNumber As Double = 0
+        Dim rowNumber As Integer = 0
         Try
             Dim tempParent As ContextMenu = CType(CType(sender, MenuItem).Parent, ContextMenu)
             If TypeOf tempParent.PlacementTarget Is Label Then
@@ -305,10 +296,7 @@ Public Class ucDayBoxLarge
         Catch ex As Exception
 
         End Try
-        Dim clickedTime As Date
-        Dim intRowNumber As Integer = rowNumber
-        clickedTime = getTimeFromRowNumber(intRowNumber)
-        rowNumber = intRowNumber
+        Dim clickedTime As Date = getTimeFromRowNumber(rowNumber)
         RaiseEvent eventRequestForCalendar(RequestType.CreateTicket, clickedTime, Nothing)
 
     End Sub

@@ -148,11 +148,7 @@ Public Class ucMonthView
                     ' fourth drives calcheight below 0. Since calcheight only keeps falling, that
                     ' one and all later ones are left out and counted in the "+N" label.
                     Dim tparrayLength As Integer = apt.subject.Length * 5
-                    If tparrayLength > maxwidth Then
-                        calcheight = calcheight - valueAppointmentHeight
-                    Else
-                        calcheight = calcheight - valueAppointmentHeight
-                    End If
+                    calcheight = calcheight - valueAppointmentHeight
                     If calcheight >= 0 Then
                         Dim tmpApp As UCAppointmentTabCalendar
                         If tparrayLength > maxwidth Then
@@ -874,9 +870,7 @@ Public Class ucMonthView
                 e.Handled = True
         End Select
         ' Final Selection of new Daybox
-        Dim tmp As ucDayBox = _dayItemList.Item(selectIndex)
-        tmp.IsSelected = True
-        _dayItemList.Item(selectIndex) = tmp
+        _dayItemList.Item(selectIndex).IsSelected = True
     End Sub
 
     Private Sub ucMonthView_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
