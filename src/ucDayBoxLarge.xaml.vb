@@ -198,7 +198,7 @@ Public Class ucDayBoxLarge
     Public Sub toggleOnlyMainHours(ByRef showOnlyMain As Boolean)
         Try
             Dim counter As Integer = 0
-            Dim columnCounter As Integer = 0
+            Dim appointmentRowCounter As Integer = 0
             Dim firstDisplayedRow As Integer = 28
             Dim lastDisplayedRow As Integer = 87
             ' Expanded rows get the fixed height of the XAML's quarter-hour rows, so that the hour
@@ -221,12 +221,12 @@ Public Class ucDayBoxLarge
             Next
             ' Uses the same row bounds as the hour labels so both grids change their rows in step.
             For Each rDef As RowDefinition In appointmentGrid.RowDefinitions
-                If columnCounter < firstDisplayedRow Then
+                If appointmentRowCounter < firstDisplayedRow Then
                     rDef.Height = newheight
-                ElseIf columnCounter > lastDisplayedRow Then
+                ElseIf appointmentRowCounter > lastDisplayedRow Then
                     rDef.Height = newheight
                 End If
-                columnCounter += 1
+                appointmentRowCounter += 1
             Next
             ' Scrolls only when expanding. After collapsing, the scroll position is left as it
             ' was.

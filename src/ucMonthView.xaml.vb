@@ -147,11 +147,11 @@ Public Class ucMonthView
                     ' Example: with maxHeight 80, three appointments fit (80 - 63 = 17) and the
                     ' fourth drives calcheight below 0. Since calcheight only keeps falling, that
                     ' one and all later ones are left out and counted in the "+N" label.
-                    Dim tparrayLength As Integer = apt.subject.Length * 5
+                    Dim subjectWidth As Integer = apt.subject.Length * 5
                     calcheight = calcheight - valueAppointmentHeight
                     If calcheight >= 0 Then
                         Dim tmpApp As UCAppointmentTabCalendar
-                        If tparrayLength > maxwidth Then
+                        If subjectWidth > maxwidth Then
                             tmpApp = New UCAppointmentTabCalendar(apt, UCBaseAppointmentControl.AppointmentSize.LargeForCalendar, _displayUsernames, False, UCBaseAppointmentControl.ColoringSchemes.CalendarScheme)
                         Else
                             tmpApp = New UCAppointmentTabCalendar(apt, UCBaseAppointmentControl.AppointmentSize.UltraSmall, _displayUsernames, False, UCBaseAppointmentControl.ColoringSchemes.CalendarScheme)
@@ -235,8 +235,8 @@ Public Class ucMonthView
 
             For Each apt As IAppointment In popupAptList
 
-                Dim suitableColFound As Boolean = False
-                Dim suitableColFoundIndex As Boolean = False
+                Dim newColumnNeeded As Boolean = False
+                Dim columnFound As Boolean = False
 
                 ' #2082 AllDayEvents robust für einspaltige Darstellung
                 ' All-day entries and those running past the end of the day are shown apart, in the
@@ -251,9 +251,9 @@ Public Class ucMonthView
 
                 ' Überschreibung der Lokalen Variable um die Reihe an Conflict Checks zu beenden
                 ' Insbesondere nach einem Zuweising einer bestehenden AppointmentList/Column
-                While suitableColFoundIndex = False
+                While columnFound = False
 
-                    suitableColFound = False
+                    newColumnNeeded = False
                     For Each aptCol As List(Of IAppointment) In listOfAppointmentLists
                         If aptCol.Count = 0 Then
                             aptCol.Add(apt)
@@ -265,10 +265,9 @@ Public Class ucMonthView
                             ' Entry conflicts with date - check next list
                             ' Break if last List is reached and no suitable column found
                             If listOfAppointmentLists.IndexOf(aptCol) = listOfAppointmentLists.Count - 1 Then
-                                ' Set only when the last column conflicts as well. Despite the
-                                ' name, True here means no existing column fits and a new one must
-                                ' be added.
-                                suitableColFound = True
+                                ' Set only when the last column conflicts as well: no existing
+                                ' column fits and a new one must be added.
+                                newColumnNeeded = True
                                 Continue For
                             End If
                         Else
@@ -280,10 +279,10 @@ Public Class ucMonthView
                     Next
                     ' Es wurde keine freie Col an Appointments gefunden
                     ' => eine neue Spalte wird angelegt
-                    If suitableColFound = True Then
+                    If newColumnNeeded = True Then
                         listOfAppointmentLists.Add(New List(Of IAppointment))
                     Else
-                        suitableColFoundIndex = True
+                        columnFound = True
                     End If
                 End While
 
@@ -536,7 +535,7 @@ Public Class ucMonthView
 
         Dim OffSetDays As Integer = determineDayOfWeek(_DisplayStartDate)
         Dim RowIndex As Integer = 0
-        Dim wocdc As New WeekOfDaysControls()
+        Dim weekRow As New WeekOfDaysControls()
         ' All header cells are reset before the current day is coloured, so a highlight from an
         ' earlier month does not stay.
         For i As Integer = 0 To GridWeekDayHeader.Children.Count - 1
@@ -561,10 +560,10 @@ Public Class ucMonthView
                 ' starts on a Monday does not add an empty first row.
                 If Math.IEEERemainder(i + OffSetDays - 1, 7) = 0 Then
                     'Gridwork DayOCtrl
-                    Grid.SetRow(wocdc, RowIndex)
+                    Grid.SetRow(weekRow, RowIndex)
                     ' The finished week is added when the next Monday starts.
-                    MonthViewGrid.Children.Add(wocdc)
-                    wocdc = New WeekOfDaysControls()
+                    MonthViewGrid.Children.Add(weekRow)
+                    weekRow = New WeekOfDaysControls()
                     RowIndex += 1
                 End If
             End If
@@ -587,14 +586,14 @@ Public Class ucMonthView
             If ioffsetdays < 0 Then Throw New Exception("MonthView: Calculated Column is < 0 : ioffsetdays <0 will cause an exception! -> SET TO 0 FOR TESTING -> TODO ")
             Grid.SetColumn(uCDayBox, ioffsetdays)
             AddHandler uCDayBox.Drop, AddressOf DayBoxAppointment_Drop
-            wocdc.WeekRowGrid.Children.Add(uCDayBox)
+            weekRow.WeekRowGrid.Children.Add(uCDayBox)
             _dayItemList.Add(uCDayBox)
 
         Next
 
         ' Adds the final, possibly partial week, which the loop never adds itself.
-        Grid.SetRow(wocdc, RowIndex)
-        MonthViewGrid.Children.Add(wocdc)
+        Grid.SetRow(weekRow, RowIndex)
+        MonthViewGrid.Children.Add(weekRow)
 
     End Sub
 

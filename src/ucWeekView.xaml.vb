@@ -130,8 +130,8 @@ Partial Public Class ucWeekView
             ' Add dynamic apppointment tabs for multiple appointment on one day
             Dim removeAppoinmentFromAdd As New List(Of IAppointment)
             For Each appointment As IAppointment In assignedAppointments
-                Dim overTOImmediatelyGroupAdd As Boolean = False
-                Dim skipCheck As Boolean = False
+                Dim newGroupNeeded As Boolean = False
+                Dim groupFound As Boolean = False
 
                 ' Entries flagged all-day, and any ending after the end of this day, go to the
                 ' all-day strip and never join a group.
@@ -152,27 +152,27 @@ Partial Public Class ucWeekView
                     ' group is added and the search repeats. Each group becomes one side-by-side
                     ' column, and 9:00–10:00 and 10:00–11:00 share a group.
                     Do
-                        overTOImmediatelyGroupAdd = False
+                        newGroupNeeded = False
                         For Each appoinmentGroup As List(Of IAppointment) In appointmentGroups
                             If appoinmentGroup.Count = 0 Then
                                 appoinmentGroup.Add(appointment)
                                 GoTo overToNext
                             End If
                             If Date.Parse(appoinmentGroup(appoinmentGroup.Count - 1).endTime.ToString).CompareTo(Date.Parse(appointment.startTime.ToString)) > 0 Then
-                                If appointmentGroups.IndexOf(appoinmentGroup) = appointmentGroups.Count - 1 Then overTOImmediatelyGroupAdd = True
+                                If appointmentGroups.IndexOf(appoinmentGroup) = appointmentGroups.Count - 1 Then newGroupNeeded = True
                             Else
                                 appoinmentGroup.Add(appointment)
                                 GoTo overToNext
                             End If
                         Next
 overToNext:
-                        If overTOImmediatelyGroupAdd Then
+                        If newGroupNeeded Then
                             appointmentGroups.Add(New List(Of IAppointment))
                         Else
-                            skipCheck = True
+                            groupFound = True
                         End If
 
-                    Loop Until skipCheck
+                    Loop Until groupFound
                 End If
 
             Next
