@@ -3,9 +3,9 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media.Animation
-Imports DorraRel
-Imports DorraRel.Configs
-Imports DorraRel.ACLs
+Imports RBControl
+Imports RBControl.Configs
+Imports RBControl.ACLs
 ''' <summary>
 ''' Base class for a single appointment or ticket tile. Subclasses supply the visual parts and the
 ''' date format through the abstract members.

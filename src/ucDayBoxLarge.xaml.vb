@@ -12,7 +12,7 @@ Public Class ucDayBoxLarge
     Private _isSelected As Boolean
     Private _isToday As Boolean
     Private isPopup As Boolean
-    Public Event eventRequestForCalendar(ByRef requestType As RequestType, ByRef requestedDate As Date, ByRef Appointment As DorraRel.IAppointment) Implements IDayBox.eventRequestForCalendar
+    Public Event eventRequestForCalendar(ByRef requestType As RequestType, ByRef requestedDate As Date, ByRef Appointment As RBControl.IAppointment) Implements IDayBox.eventRequestForCalendar
     Private _boxWidth As Integer = 500
     Private _viewtype As ViewOptions = ViewOptions.DayView
     Private Const firstDisplayedHour As Integer = 6
@@ -139,10 +139,10 @@ Public Class ucDayBoxLarge
                 Dim newTime As Date = getTimeFromRowNumber(newRow)
                 ' The entry keeps its length and is saved, which reloads the view.
                 Dim duration As TimeSpan = apt.AppointmentData.endTime - apt.AppointmentData.startTime
-                If Not DirectCast(apt.AppointmentData, DorraRel.BaseClassData).BeginNestedEdit(DirectCast(apt.AppointmentData, DorraRel.BaseClassData)) Then Exit Sub
+                If Not DirectCast(apt.AppointmentData, RBControl.BaseClassData).BeginNestedEdit(DirectCast(apt.AppointmentData, RBControl.BaseClassData)) Then Exit Sub
                 apt.AppointmentData.startTime = newTime
                 apt.AppointmentData.endTime = newTime + duration
-                DirectCast(apt.AppointmentData, DorraRel.BaseClassData).Save()
+                DirectCast(apt.AppointmentData, RBControl.BaseClassData).Save()
             End If
         End If
     End Sub
@@ -165,17 +165,17 @@ Public Class ucDayBoxLarge
         ' Selection takes precedence over today. Only a selected box gets an even 1.5 border on
         ' all sides.
         If IsSelected Then 'Euer Boxenhighlighting
-            bdrColor = DorraRel.GlobalBrushes.VELNEVIA.Green
-            fgColor = DorraRel.GlobalBrushes.VELNEVIA.Green
+            bdrColor = RBControl.GlobalBrushes.VELNEVIA.Green
+            fgColor = RBControl.GlobalBrushes.VELNEVIA.Green
             bdrThickness = New Thickness(1.5)
         ElseIf IsToday Then
-            bdrColor = DorraRel.GlobalBrushes.Dranolor.LightGray
+            bdrColor = RBControl.GlobalBrushes.Dranolor.LightGray
             fgColor = Media.Brushes.Red
             bdrThickness = New Thickness(0.5, 1.5, 0.5, 1.5)
         Else 'No Highlighting needed
-            bdrColor = DorraRel.GlobalBrushes.Dranolor.LightGray
+            bdrColor = RBControl.GlobalBrushes.Dranolor.LightGray
             bdrThickness = New Thickness(0.5, 1.5, 0.5, 1.5)
-            fgColor = DorraRel.GlobalBrushes.VELNEVIA.DarkGray
+            fgColor = RBControl.GlobalBrushes.VELNEVIA.DarkGray
         End If
         BorderDayView.BorderBrush = bdrColor
         LblDayOfWeek.Foreground = fgColor
@@ -239,7 +239,7 @@ Public Class ucDayBoxLarge
         Catch ex As Exception
             ' The message names the hour constants, not the row bounds 28 and 87 that the loops
             ' use.
-            DorraRel.LogManager.logError(ex, "Failed to hide hours 0 -" & firstDisplayedHour & " and " & lastDisplayedHour & " -24", True, False)
+            RBControl.LogManager.logError(ex, "Failed to hide hours 0 -" & firstDisplayedHour & " and " & lastDisplayedHour & " -24", True, False)
         End Try
 
     End Sub
