@@ -274,7 +274,7 @@ Public Class UCTabAppointment
                 ' Checks the Checkbox if 
                 ' 1) appointment is new and no user previously assigned and the given user is the current user
                 ' 2) given user is assigned to the appointment
-                If Me.isNewAppointment AndAlso Me.appointment.assignedUsers.Count = 0 Then
+                If Not Me.appointment.ID.HasValue AndAlso Me.appointment.assignedUsers.Count = 0 Then
                     If user.Equals(ACLManager.getCurrentUser(Me.RootNameSpace, False)) Then cb.IsChecked = True
                 Else
                     cb.IsChecked = ACLManager.isUserAssignedTo(Me.appointment.appointmentRelationList(False).Cast(Of Assignment).ToList, user)

@@ -97,9 +97,9 @@ Public Class ucDayBoxLarge
     End Sub
     Public Sub addAppointmentToGrid(ByRef apptCtrl As UCBaseAppointmentControl)
         appointmentGrid.Children.Add(apptCtrl)
-        ' Only hours are compared: an end at 20:45 stays within the main hours, but 21:00 expands.
-        ' Nothing here collapses the rows again.
-        If apptCtrl.AppointmentData.startTime.Hour < firstDisplayedHour Or apptCtrl.AppointmentData.endTime.Hour > lastDisplayedHour Then
+        ' The caller has set the tile's rows: any row outside the main rows 28 to 87 (6:00 to
+        ' 21:00) expands. Nothing here collapses the rows again.
+        If Grid.GetRow(apptCtrl) < 28 OrElse Grid.GetRow(apptCtrl) + Grid.GetRowSpan(apptCtrl) > 88 Then
             Me.toggleOnlyMainHours(False)
         End If
     End Sub

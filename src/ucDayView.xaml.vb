@@ -243,17 +243,18 @@ Partial Public Class ucDayView
                         End While
                         Dim rowSpan As Integer
 
-                        ' Only the day of the month is compared, not the month or year.
-                        If _appointment.startTime.Day < displayStartDate.Day Then
-                            rowSpan = 1
+                        ' An entry that began on an earlier day spans from 0:00 to its end. The second
+                        ' branch compares only the day of the month, not the month or year.
+                        If _appointment.startTime.Date < displayStartDate.Date Then
+                            rowSpan = _appointment.endTime.TimeOfDay.TotalMinutes / 15
                         ElseIf _appointment.startTime.Day > displayStartDate.Day Then
                             rowSpan = 1416
                         Else
-                            ' For 9:00-10:30 this gives 90 / 15 = 6 rows.
-                            rowSpan = (_appointment.endTime.TimeOfDay.TotalMinutes - _appointment.startTime.TimeOfDay.TotalMinutes) / 15
+                            ' For 9:00-10:30 this gives 90 / 15 = 6 rows, for 22:00-0:00 8 rows.
+                            rowSpan = (_appointment.endTime - _appointment.startTime).TotalMinutes / 15
                         End If
-                        ' Spans of 0 and below (an entry that ends on a later day) and 1 all end up at
-                        ' 2 rows after the check below, so every appointment is at least two rows tall.
+                        ' Spans of 0 and below (an entry that ends before it starts) and 1 all end up
+                        ' at 2 rows after the check below, so every appointment is at least two rows tall.
                         If rowSpan <= 0 Then rowSpan = 1
 
 
@@ -261,8 +262,9 @@ Partial Public Class ucDayView
                         Apt.AddHandler(UIElement.MouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf DayBoxAppointment_LeftMouseDown), True)
                         AddHandler Apt.eventRequestForCalendar, AddressOf delegateEventRequestFromChildElement
 
-                        ' For a 9:00 start the row is 540 / 15 + 4 = 44.
-                        Grid.SetRow(Apt, _appointment.startTime.TimeOfDay.TotalMinutes / 15 + 4)
+                        ' For a 9:00 start the row is 540 / 15 + 4 = 44; an entry that began on an
+                        ' earlier day starts at 0:00, row 4.
+                        Grid.SetRow(Apt, If(_appointment.startTime.Date < displayStartDate.Date, 0, _appointment.startTime.TimeOfDay.TotalMinutes) / 15 + 4)
                         Grid.SetRowSpan(Apt, rowSpan)
                         If rowSpan < 2 Then
                             Grid.SetRowSpan(Apt, 2)

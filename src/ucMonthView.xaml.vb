@@ -348,7 +348,8 @@ Public Class ucMonthView
                     End While
 
                     ' Set Sizes of control depending on Height
-                    Dim aptStarttime As DateTime = apt.startTime
+                    ' An entry that began on an earlier day starts at this day's midnight.
+                    Dim aptStarttime As DateTime = If(apt.startTime < popupDay.RepresentedDate.Date, popupDay.RepresentedDate.Date, apt.startTime)
                     Dim aptEndtime As DateTime = apt.endTime
 
                     ' Row 0 of the appointment's own grid is set to star so it takes the remaining

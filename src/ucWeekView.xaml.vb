@@ -226,7 +226,8 @@ overToNext:
                         appointmentGroupPosition += 1
 
                     Loop Until widthIsOkay
-                    Dim appStart As Date = appointment.startTime
+                    ' An entry that began on an earlier day starts at this day's midnight.
+                    Dim appStart As Date = If(appointment.startTime < dayElement.RepresentedDate.Date, dayElement.RepresentedDate.Date, appointment.startTime)
                     Dim appEnd As Date = appointment.endTime
                     appointmentTab.GridAppointment.RowDefinitions(0).Height = New System.Windows.GridLength(1, System.Windows.GridUnitType.Star)
 
@@ -236,10 +237,10 @@ overToNext:
                     ' bind for button bindings
                     AddHandler appointmentTab.eventRequestForCalendar, AddressOf delegateEventRequestFromChildElement
 
-                    ' Rows are 15 minutes and only the time of day is used. For example,
-                    ' 9:00–10:30 starts at row 540/15 + 4 = 40 and spans 90/15 = 6 rows. The
+                    ' Rows are 15 minutes. For example, 9:00–10:30 starts at row 540/15 + 4 = 40
+                    ' and spans 90/15 = 6 rows; 22:00–0:00 spans 8 rows to the grid's last row. The
                     ' Double result is rounded to Integer.
-                    Dim rowSpanCalc As Integer = (appEnd.TimeOfDay.TotalMinutes - appStart.TimeOfDay.TotalMinutes) / 15
+                    Dim rowSpanCalc As Integer = (appEnd - appStart).TotalMinutes / 15
 
                     If rowSpanCalc <= 0 Then rowSpanCalc = 1
 
@@ -248,7 +249,7 @@ overToNext:
                     Grid.SetRowSpan(appointmentTab, rowSpanCalc)
 
                     ' Tabs always span at least 2 rows, so anything under 30 minutes, or ending
-                    ' before it starts on the clock, is drawn 30 minutes long.
+                    ' before it starts, is drawn 30 minutes long.
                     If rowSpanCalc < 2 Then Grid.SetRowSpan(appointmentTab, 2)
 
                     Grid.SetColumn(appointmentTab, appointmentGroups.IndexOf(appointmentgroup))

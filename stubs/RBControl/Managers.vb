@@ -295,7 +295,7 @@ Namespace HelperClasses
         ''' True when the entry runs into one of the days from dateFrom to dateTo.
         ''' </summary>
         Friend Shared Function isInDateRange(entry As IAppointment, dateFrom As Date, dateTo As Date) As Boolean
-            Return entry.startTime < dateTo.Date.AddDays(1) AndAlso entry.endTime >= dateFrom.Date
+            Return entry.startTime < dateTo.Date.AddDays(1) AndAlso (entry.startTime >= dateFrom.Date OrElse entry.endTime > dateFrom.Date)
         End Function
 
         ''' <summary>
